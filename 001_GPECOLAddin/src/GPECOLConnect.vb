@@ -81,10 +81,8 @@ Public Class GPECOLConnect
             ' URI.
             If asm.CodeBase.ToUpper.IndexOf("GPECOLADDIN.DLL") > -1 Then
                 Log("GPECOLConnect", "OnConnection", "This addin assembly has been found get it's startup path and store it in AppPath.")
-                AppPath = asm.CodeBase
+                AppPath = New Uri(asm.CodeBase).LocalPath
                 AppPath = AppPath.Substring(0, AppPath.ToUpper.IndexOf("GPECOLADDIN.DLL"))
-                AppPath = AppPath.Replace("file:///", "")
-                AppPath = AppPath.Replace("/", "\")
                 asmName = asm.GetName
                 With asmName
                     asmVersion = .Version
