@@ -38,6 +38,8 @@ Public Class XMLUtil
     Private Shared Function IsXmlValid(ByVal xmlpath As String) As Boolean
         Dim myreturnvalue As Boolean = False
         Dim r As New XmlTextReader(xmlpath)
+        ' The DTD that the DOCTYPE names is read only through a resolver that is set.
+        r.XmlResolver = New XmlUrlResolver()
         Dim validator As New XmlValidatingReader(r)
 
         errorvalidating = ""
