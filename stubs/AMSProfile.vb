@@ -1,6 +1,4 @@
 ' Small working replacement for AMS.Profile.Ini, the reader of addin.ini; hands on to ini-parser-netstandard.
-Imports IniParser
-Imports IniParser.Model
 
 Namespace AMS.Profile
 

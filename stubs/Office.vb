@@ -1,5 +1,4 @@
 ' Plain stand-in for Office's command bars (Microsoft.Office.Core), as an Outlook inspector shows them.
-Imports System.Collections.Generic
 
 Namespace Microsoft.Office.Core
 

@@ -1,5 +1,4 @@
 ' Plain stand-in for the Outlook object model (Microsoft.Office.Interop.Outlook): the host that loads the add-in.
-Imports System.Collections.Generic
 
 Namespace Microsoft.Office.Interop.Outlook
 

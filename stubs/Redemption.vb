@@ -1,7 +1,4 @@
 ' Small working replacement for Redemption's SafeMailItem: keeps named fields and writes them onto the mail item when saved.
-Imports System.Collections.Generic
-Imports System.Runtime.InteropServices
-Imports Microsoft.Office.Interop.Outlook
 
 Namespace Redemption
 

@@ -1,10 +1,3 @@
-Imports System.IO
-Imports System.Windows.Forms
-Imports GPECOLAddin
-Imports Microsoft.Office.Core
-Imports Microsoft.Office.Interop.Outlook
-Imports Xunit
-
 ' Drives the add-in as Outlook does: OnConnection, then a new mail window, then the button's click.
 Public Class AddinTests
 

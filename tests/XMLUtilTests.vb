@@ -1,7 +1,3 @@
-Imports System.IO
-Imports GPEC
-Imports Xunit
-
 Public Class XMLUtilTests
 
     Private Shared Function Address(ByVal email As String, ByVal usePassword As Integer) As XMLUtil.address_t

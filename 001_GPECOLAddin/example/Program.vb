@@ -1,7 +1,6 @@
 ' Does Outlook's part for the add-in, and no more: connects it, opens a new mail, prints the bar and
 ' button that the add-in put on the mail's window, and clicks the button.
 ' Usage: GPECOLAddinExample.exe TO CC SUBJECT
-Imports Microsoft.Office.Interop.Outlook
 
 Module Program
     Sub Main(ByVal args() As String)

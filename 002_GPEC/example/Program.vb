@@ -1,7 +1,6 @@
 ' Calls the GPEC library: saves a configuration file, or loads and checks one.
 ' Usage: GPECExample.exe save FILE DEBUG SUBJECT ADDRESS:USEPASSWORD...
 '        GPECExample.exe load FILE [dtd]
-Imports GPEC
 
 Module Program
     Sub Main(ByVal args() As String)
