@@ -58,6 +58,15 @@ Public Class AddinTests
         Assert.NotNull(button)
         Assert.Equal(" Invia PEC ", button.Caption)
         Assert.Equal(" Invia PEC ", button.TooltipText)
+
+        ' A never-saved mail is new whatever date separator the culture uses.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.NotNull(OpenMail(outlook, NewMail()))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
@@ -120,13 +129,19 @@ Public Class AddinTests
     End Sub
 
     <Fact>
-    Public Sub DialogCancelGivesAnEmptyAddress()
+    Public Sub DialogCancelOrOkWithoutAChoiceGivesNoAddress()
         Connect(TwoAddresses)
         Using form As New frmGPECOLPassword
             form.Show()
             Control(Of ComboBox)(form, "cmb_mail").SelectedItem = "alfa@pec.example"
             Control(Of Button)(form, "btnCancel").PerformClick()
             Assert.Equal("", form.PECAddress)
+        End Using
+        Using form As New frmGPECOLPassword
+            form.Show()
+            Control(Of Button)(form, "btnOK").PerformClick()
+            Assert.Null(form.PECAddress)
+            Assert.False(form.UsePassword)
         End Using
     End Sub
 
@@ -138,6 +153,11 @@ Public Class AddinTests
         Assert.False(File.Exists(logPath))
         Connect("[general]" & vbLf & "debug=1" & vbLf)
         Assert.Contains("IsDebug = True", File.ReadAllText(logPath))
+        File.Delete(logPath)
+
+        ' An ini that can't be read is logged even with debug off.
+        Connect("[general]" & vbLf & "debug=0" & vbLf & "[pec@pec.example]" & vbLf & "usePassword=x" & vbLf)
+        Assert.Contains("Exception", File.ReadAllText(logPath))
         File.Delete(logPath)
     End Sub
 

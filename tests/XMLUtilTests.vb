@@ -4,11 +4,14 @@ Public Class XMLUtilTests
         Return New XMLUtil.address_t With {.emailAddress = email, .usePassword = usePassword}
     End Function
 
+    ' A subject string with XML's own characters in it.
+    Private Const SavedSubject As String = "[PEC] <A&B>"
+
     ' Saves a configuration with two addresses into a new file and returns its path.
     Private Shared Function SavedConfiguration() As String
         Dim path As String = IO.Path.GetTempFileName()
         Dim controlCode As String = ""
-        Assert.Equal(0, XMLUtil.saveXMLConfig(1, "[PEC]", {Address("zeta@pec.example", 1), Address("alfa@pec.example", 0)}, path, controlCode))
+        Assert.Equal(0, XMLUtil.saveXMLConfig(1, SavedSubject, {Address("zeta@pec.example", 1), Address("alfa@pec.example", 0)}, path, controlCode))
         Assert.NotEqual("", controlCode)
         Return path
     End Function
@@ -33,9 +36,25 @@ Public Class XMLUtilTests
         Dim addresses() As XMLUtil.address_t = Nothing
         Assert.Equal(0, XMLUtil.loadXMLConfig(SavedConfiguration(), debug, subject, addresses, False))
         Assert.Equal(1, debug)
-        Assert.Equal("[PEC]", subject)
+        Assert.Equal(SavedSubject, subject)
         Assert.Equal({"alfa@pec.example", "zeta@pec.example"}, addresses.Select(Function(a) a.emailAddress))
         Assert.Equal({0, 1}, addresses.Select(Function(a) a.usePassword))
+
+        ' A configuration without addresses.
+        Dim path As String = IO.Path.GetTempFileName()
+        Assert.Equal(0, XMLUtil.saveXMLConfig(0, "[PEC]", {}, path, ""))
+        Assert.Equal(0, XMLUtil.loadXMLConfig(path, debug, subject, addresses, False))
+        Assert.Empty(addresses)
+    End Sub
+
+    <Fact>
+    Public Sub TheCopyBesideTheLibraryLoadsUnderAnyCase()
+        ' A load leaves config.gpec beside GPEC.dll; loading it again, named in capitals as Windows
+        ' (and Mono with MONO_IOMAP=all) allows, must not delete it.
+        Dim folder As String = Path.GetDirectoryName(GetType(XMLUtil).Assembly.Location)
+        Assert.Equal(0, Load(SavedConfiguration()))
+        Assert.Equal(0, Load(folder & "\CONFIG.GPEC"))
+        Assert.True(File.Exists(Path.Combine(folder, "config.gpec")))
     End Sub
 
     <Fact>

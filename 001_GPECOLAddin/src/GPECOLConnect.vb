@@ -12,7 +12,8 @@ Public Class GPECOLConnect
     Private applicationObject As Outlook.Application
     Private addInInstance As Microsoft.Office.Core.COMAddIn
 
-    Private InspectorHandlers As ArrayList
+    ' Holds every handler, so that the garbage collector does not take a button's Click connection away.
+    Private InspectorHandlers As New ArrayList
 
     Private Const btnText As String = " Invia PEC "
 
@@ -140,7 +141,7 @@ Public Class GPECOLConnect
             delta = 0
             ' Outlook reports 01/01/4501 as the creation time of an item that has never been
             ' saved, which marks a brand-new message.
-            If mail.CreationTime.ToString("dd/MM/yyyy") = "01/01/4501" Then
+            If mail.CreationTime.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) = "01/01/4501" Then
                 Log("GPECOLConnect", "inspectors_NewInspector", "Creation Date = None - message is new")
             Else
                 Log("GPECOLConnect", "inspectors_NewInspector", String.Format("mail.CreationTime = {0}", mail.CreationTime))
@@ -196,6 +197,7 @@ Public Class GPECOLConnect
             Try
                 pic = MyHost.GettIPictureDispFromPicture(image)
                 button.Picture = pic
+                image.Dispose()
             Catch ex As Exception
                 ' The fallback goes through the clipboard, which replaces whatever the user had
                 ' copied.
@@ -211,6 +213,7 @@ Public Class GPECOLConnect
             Log("GPECOLConnect", "inspectors_NewInspector", "Pass in the button to the GEPCOLInspectorHandler.")
             ' Assigning the WithEvents field is what connects the button's Click to cbbSend_Click.
             handler.cbbSend = button
+            InspectorHandlers.Add(handler)
         End If
     End Sub
 End Class

@@ -82,6 +82,7 @@ Module Globals
             initialized = True
         Catch ex As Exception
             IsDebug = True
+            initialized = True
             Log("Globals", "LoadIniVariables", String.Format("Exception {0}{1}{2}", ex.Message, vbCrLf, ex.StackTrace))
         Finally
             Log("Globals", "LoadIniVariables", "exit sub")

@@ -38,7 +38,7 @@ Public Class frmGPECOLPassword
 
             ' Addresses match without regard to case. With duplicate addresses, the first match
             ' decides.
-            If Address.emailAddress.ToUpper = mail.ToUpper Then
+            If Address.emailAddress.ToUpper = UCase(mail) Then
                 Log("frmGPECOLPassword", "MailUsePassword", _
                     "return = " & (Address.usePassword = 1))
 
@@ -58,7 +58,7 @@ Public Class frmGPECOLPassword
         Log("frmGPECOLPassword", "frmGPECOLPassword_Load", "Loading form")
 
         ' No address found
-        If Addresses Is Nothing Then
+        If Addresses Is Nothing OrElse Addresses.Length = 0 Then
             Log("frmGPECOLPassword", "frmGPECOLPassword_Load", _
             "No valid PEC address found; exiting")
 

@@ -49,10 +49,12 @@ Public Class XMLUtil
 
         AddHandler validator.ValidationEventHandler, AddressOf XMLValidationEventHandler
 
-        While validator.Read()
-        End While
-
-        validator.Close()
+        Try
+            While validator.Read()
+            End While
+        Finally
+            validator.Close()
+        End Try
 
         Return isValid
     End Function
@@ -135,7 +137,7 @@ Public Class XMLUtil
             Dim destFile As String = String.Format("{0}\config.gpec", System.IO.Path.GetDirectoryName(exePath))
 
 
-            If path <> destFile Then
+            If path.ToUpper <> destFile.ToUpper Then
 
                 If File.Exists(destFile) Then
                     File.SetAttributes(destFile, FileAttributes.Normal)
@@ -159,6 +161,8 @@ Public Class XMLUtil
 
             'copio gli indirizzi in un array
             Dim i As Integer = 0
+            ' A configuration without addresses has no address table; an empty one stands in.
+            If myDataSet.Tables("address") Is Nothing Then myDataSet.Tables.Add("address")
             ReDim newAddresses(myDataSet.Tables("address").Rows.Count() - 1)
             For Each row As DataRow In myDataSet.Tables("address").Rows
 
@@ -224,7 +228,7 @@ Public Class XMLUtil
                 eXML_file.WriteLine("  <date>" & mydatatoday & "</date>")
                 eXML_file.WriteLine("  <config>")
                 eXML_file.WriteLine("    <debug>" & debug & "</debug>")
-                eXML_file.WriteLine("    <subjectstring>" & subjectString & "</subjectstring>")
+                eXML_file.WriteLine("    <subjectstring>" & System.Security.SecurityElement.Escape(subjectString) & "</subjectstring>")
 
                 eXML_file.WriteLine("    <addresses>")
 
@@ -232,7 +236,7 @@ Public Class XMLUtil
                 For i = 0 To addresses.Length - 1
                     eXML_file.WriteLine("      <address>")
 
-                    eXML_file.WriteLine("        <email>" & addresses(i).emailAddress & "</email>")
+                    eXML_file.WriteLine("        <email>" & System.Security.SecurityElement.Escape(addresses(i).emailAddress) & "</email>")
                     eXML_file.WriteLine("        <usepassword>" & addresses(i).usePassword & "</usepassword>")
 
                     eXML_file.WriteLine("      </address>")
