@@ -101,7 +101,7 @@ Public Class GPECOLConnect
     End Sub
 
     Private Sub inspectors_NewInspector(ByVal Inspector As Microsoft.Office.Interop.Outlook.Inspector) Handles inspectors.NewInspector
-        Dim handler As GEPCOLInspectorHandler
+        Dim handler As GPECOLInspectorHandler
         Dim toolbar As Microsoft.Office.Core.CommandBar
         Dim button As Microsoft.Office.Core.CommandBarButton
         Dim item As Microsoft.Office.Core.CommandBar
@@ -157,10 +157,10 @@ Public Class GPECOLConnect
                 Exit Sub
             End If
 
-            Log("GPECOLConnect", "inspectors_NewInspector", "Create a new GEPCOLInspectorHandler object to handle the individual inspector.")
-            ' Create a new GEPCOLInspectorHandler.  This
+            Log("GPECOLConnect", "inspectors_NewInspector", "Create a new GPECOLInspectorHandler object to handle the individual inspector.")
+            ' Create a new GPECOLInspectorHandler.  This
             ' class handles individual inspector window's toolbar button click.
-            handler = New GEPCOLInspectorHandler
+            handler = New GPECOLInspectorHandler
             Log("GPECOLConnect", "inspectors_NewInspector", "Loop through each command bar and remove any old version of the Send PEC bar.")
             ' Check for the existance of the toolbar.
             For Each item In Inspector.CommandBars
@@ -208,9 +208,9 @@ Public Class GPECOLConnect
             Log("GPECOLConnect", "inspectors_NewInspector", "Setting the command bar's visible property to true.")
             toolbar.Visible = True
 
-            Log("GPECOLConnect", "inspectors_NewInspector", "Pass in the Inspector's MailItem into the GEPCOLInspectorHandler.")
+            Log("GPECOLConnect", "inspectors_NewInspector", "Pass in the Inspector's MailItem into the GPECOLInspectorHandler.")
             handler.mail = CType(Inspector.CurrentItem, Outlook.MailItem)
-            Log("GPECOLConnect", "inspectors_NewInspector", "Pass in the button to the GEPCOLInspectorHandler.")
+            Log("GPECOLConnect", "inspectors_NewInspector", "Pass in the button to the GPECOLInspectorHandler.")
             ' Assigning the WithEvents field is what connects the button's Click to cbbSend_Click.
             handler.cbbSend = button
             InspectorHandlers.Add(handler)

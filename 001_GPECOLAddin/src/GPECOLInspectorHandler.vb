@@ -1,6 +1,6 @@
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
-Public Class GEPCOLInspectorHandler
+Public Class GPECOLInspectorHandler
     Public WithEvents cbbSend As Microsoft.Office.Core.CommandBarButton
     Public mail As Outlook.MailItem
 
@@ -11,12 +11,12 @@ Public Class GEPCOLInspectorHandler
         Dim r As Integer
         Dim s As String
         s = ""
-        Log("GEPCOLInspectorHandler", "GenerateRandom9DigitNumber", "Generate 9 random digits.")
+        Log("GPECOLInspectorHandler", "GenerateRandom9DigitNumber", "Generate 9 random digits.")
         For i As Integer = 1 To 9
             r = generator.Next(0, 9)
             s = s & r
         Next
-        Log("GEPCOLInspectorHandler", "GenerateRandom9DigitNumber", "Random 9 digits generated are " + s + ".")
+        Log("GPECOLInspectorHandler", "GenerateRandom9DigitNumber", "Random 9 digits generated are " + s + ".")
         Return s
     End Function
 
@@ -30,17 +30,17 @@ Public Class GEPCOLInspectorHandler
         Dim o
         Dim usepwd As Boolean = False
 
-        Log("GEPCOLInspectorHandler", "cbbSend_Click", "Loading addin.ini content")
+        Log("GPECOLInspectorHandler", "cbbSend_Click", "Loading addin.ini content")
         LoadIniVariables()
 
         ' LoadIniVariables resets Addresses to an empty array first, so Length is safe here even
         ' when the ini file cannot be read.
         If Addresses.Length = 0 Then
-            Log("GEPCOLInspectorHandler", "cbbSend_Click", "No PEC addresses found; exiting")
+            Log("GPECOLInspectorHandler", "cbbSend_Click", "No PEC addresses found; exiting")
             Exit Sub
         End If
 
-        Log("GEPCOLInspectorHandler", "cbbSend_Click", "Checking if both the To and Cc fields are empty")
+        Log("GPECOLInspectorHandler", "cbbSend_Click", "Checking if both the To and Cc fields are empty")
         ' Changed to avoid a security MsgBox to pop up when the user send the email
         mail.Save()
         If mail.To = "" And mail.CC = "" Then
@@ -48,17 +48,17 @@ Public Class GEPCOLInspectorHandler
             Exit Sub
         End If
 
-        Log("GEPCOLInspectorHandler", "cbbSend_Click", "Checking multiple email (or password required)")
+        Log("GPECOLInspectorHandler", "cbbSend_Click", "Checking multiple email (or password required)")
         ' The form is shown when there is more than one address to choose from, or when any
         ' configured address needs a password.
         If Addresses.Length > 1 Or usePasswordEnabled Then
-            Log("GEPCOLInspectorHandler", "cbbSend_Click", "Password is required.")
+            Log("GPECOLInspectorHandler", "cbbSend_Click", "Password is required.")
             Dim frm As frmGPECOLPassword
-            Log("GEPCOLInspectorHandler", "cbbSend_Click", "Create the password form.")
+            Log("GPECOLInspectorHandler", "cbbSend_Click", "Create the password form.")
             frm = New frmGPECOLPassword
-            Log("GEPCOLInspectorHandler", "cbbSend_Click", "Show the password form.")
+            Log("GPECOLInspectorHandler", "cbbSend_Click", "Show the password form.")
             frm.ShowDialog()
-            Log("GEPCOLInspectorHandler", "cbbSend_Click", "The password form was closed. Get the password input in it.")
+            Log("GPECOLInspectorHandler", "cbbSend_Click", "The password form was closed. Get the password input in it.")
             password = frm.Password
             pecEmail = frm.PECAddress
             usepwd = frm.UsePassword
@@ -69,40 +69,40 @@ Public Class GEPCOLInspectorHandler
 
         ' An empty address from the form ends the click without sending.
         If pecEmail = "" Then
-            Log("GEPCOLInspectorHandler", "cbbSend_Click", "Empty PecEmail; exiting")
+            Log("GPECOLInspectorHandler", "cbbSend_Click", "Empty PecEmail; exiting")
             Exit Sub
         End If
 
-        Log("GEPCOLInspectorHandler", "cbbSend_Click", "Create a Redemption.SafeMailItem object to add the X-Headers.")
+        Log("GPECOLInspectorHandler", "cbbSend_Click", "Create a Redemption.SafeMailItem object to add the X-Headers.")
         o = CreateObject("Redemption.SafeMailItem")
-        Log("GEPCOLInspectorHandler", "cbbSend_Click", "Set the Item property of the Redemption object to the current mail item.")
+        Log("GPECOLInspectorHandler", "cbbSend_Click", "Set the Item property of the Redemption object to the current mail item.")
         ' Header fields are written through the Redemption wrapper, not the Outlook item.
         o.Item = mail
 
         mail.Subject = SubjectString & " " & mail.Subject
         If pecEmail <> "" Then mail.Subject = mail.Subject & " {" & pecEmail & "}"
-        Log("GEPCOLInspectorHandler", "cbbSend_Click", String.Format("mail.Subject = {0}", mail.Subject))
+        Log("GPECOLInspectorHandler", "cbbSend_Click", String.Format("mail.Subject = {0}", mail.Subject))
 
-        Log("GEPCOLInspectorHandler", "cbbSend_Click", "Check if the password is required add the password input to the x-headers.")
+        Log("GPECOLInspectorHandler", "cbbSend_Click", "Check if the password is required add the password input to the x-headers.")
         If usepwd Then
-            Log("GEPCOLInspectorHandler", "cbbSend_Click", "Password is required, add password to headers.")
+            Log("GPECOLInspectorHandler", "cbbSend_Click", "Password is required, add password to headers.")
             Dim nr
-            Log("GEPCOLInspectorHandler", "cbbSend_Click", "Create the X-GarvoLio-PEC-Auth header.")
+            Log("GPECOLInspectorHandler", "cbbSend_Click", "Create the X-GarvoLio-PEC-Auth header.")
             ' The GUID names the MAPI property set for internet headers. The returned tag has no
             ' type yet.
             nr = o.GetIDsFromNames("{00020386-0000-0000-C000-000000000046}", "X-GarvoLio-PEC-Auth")
             ' Or-ing in 30 (PT_STRING8) makes the tag a string property, so the password can be
             ' stored as the header value.
             nr = nr Or 30
-            Log("GEPCOLInspectorHandler", "cbbSend_Click", "Set the value of the header to the password input.")
+            Log("GPECOLInspectorHandler", "cbbSend_Click", "Set the value of the header to the password input.")
             o.Fields(nr) = password
         End If
 
-        Log("GEPCOLInspectorHandler", "cbbSend_Click", "Save the mail item.")
+        Log("GPECOLInspectorHandler", "cbbSend_Click", "Save the mail item.")
         ' The wrapper is saved before Send so the header goes out with the message.
         o.Save()
 
-        Log("GEPCOLInspectorHandler", "cbbSend_Click", "Send the email.")
+        Log("GPECOLInspectorHandler", "cbbSend_Click", "Send the email.")
         mail.Send()
     End Sub
 
