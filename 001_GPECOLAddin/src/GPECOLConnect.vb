@@ -8,7 +8,7 @@ Public Class GPECOLConnect
     Implements Extensibility.IDTExtensibility2
 
     Private WithEvents inspectors As Outlook.Inspectors
-    Private WithEvents Inspectsor As Outlook.Inspector
+    Private WithEvents inspector As Outlook.Inspector
     Private applicationObject As Outlook.Application
     Private addInInstance As Microsoft.Office.Core.COMAddIn
 
@@ -195,7 +195,7 @@ Public Class GPECOLConnect
             ' gets its button.
             image = New Bitmap(AppPath + "addin.bmp")
             Try
-                pic = MyHost.GettIPictureDispFromPicture(image)
+                pic = MyHost.GetIPictureDispFromPicture(image)
                 button.Picture = pic
                 image.Dispose()
             Catch ex As Exception
@@ -228,7 +228,7 @@ Public Class MyHost
         MyBase.New("59EE46BA-677D-4d20-BF10-8D8067CB8B33")
     End Sub
 
-    Public Shared Function GettIPictureDispFromPicture(ByVal image As System.Drawing.Image) As stdole.IPictureDisp
+    Public Shared Shadows Function GetIPictureDispFromPicture(ByVal image As System.Drawing.Image) As stdole.IPictureDisp
         Return CType(System.Windows.Forms.AxHost.GetIPictureDispFromPicture(image), stdole.IPictureDisp)
     End Function
 End Class

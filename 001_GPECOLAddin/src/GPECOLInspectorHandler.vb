@@ -27,7 +27,7 @@ Public Class GPECOLInspectorHandler
     Private Sub cbbSend_Click(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef CancelDefault As Boolean) Handles cbbSend.Click
         Dim password As String = ""
         Dim pecEmail As String = ""
-        Dim o
+        Dim safeMail
         Dim usepwd As Boolean = False
 
         Log("GPECOLInspectorHandler", "cbbSend_Click", "Loading addin.ini content")
@@ -74,10 +74,10 @@ Public Class GPECOLInspectorHandler
         End If
 
         Log("GPECOLInspectorHandler", "cbbSend_Click", "Create a Redemption.SafeMailItem object to add the X-Headers.")
-        o = CreateObject("Redemption.SafeMailItem")
+        safeMail = CreateObject("Redemption.SafeMailItem")
         Log("GPECOLInspectorHandler", "cbbSend_Click", "Set the Item property of the Redemption object to the current mail item.")
         ' Header fields are written through the Redemption wrapper, not the Outlook item.
-        o.Item = mail
+        safeMail.Item = mail
 
         mail.Subject = SubjectString & " " & mail.Subject
         If pecEmail <> "" Then mail.Subject = mail.Subject & " {" & pecEmail & "}"
@@ -86,21 +86,21 @@ Public Class GPECOLInspectorHandler
         Log("GPECOLInspectorHandler", "cbbSend_Click", "Check if the password is required add the password input to the x-headers.")
         If usepwd Then
             Log("GPECOLInspectorHandler", "cbbSend_Click", "Password is required, add password to headers.")
-            Dim nr
+            Dim propTag
             Log("GPECOLInspectorHandler", "cbbSend_Click", "Create the X-GarvoLio-PEC-Auth header.")
             ' The GUID names the MAPI property set for internet headers. The returned tag has no
             ' type yet.
-            nr = o.GetIDsFromNames("{00020386-0000-0000-C000-000000000046}", "X-GarvoLio-PEC-Auth")
+            propTag = safeMail.GetIDsFromNames("{00020386-0000-0000-C000-000000000046}", "X-GarvoLio-PEC-Auth")
             ' Or-ing in 30 (PT_STRING8) makes the tag a string property, so the password can be
             ' stored as the header value.
-            nr = nr Or 30
+            propTag = propTag Or 30
             Log("GPECOLInspectorHandler", "cbbSend_Click", "Set the value of the header to the password input.")
-            o.Fields(nr) = password
+            safeMail.Fields(propTag) = password
         End If
 
         Log("GPECOLInspectorHandler", "cbbSend_Click", "Save the mail item.")
         ' The wrapper is saved before Send so the header goes out with the message.
-        o.Save()
+        safeMail.Save()
 
         Log("GPECOLInspectorHandler", "cbbSend_Click", "Send the email.")
         mail.Send()

@@ -133,8 +133,8 @@ Public Class XMLUtil
 
             End If
 
-            Dim exePath = System.Reflection.Assembly.GetExecutingAssembly().Location
-            Dim destFile As String = String.Format("{0}\config.gpec", System.IO.Path.GetDirectoryName(exePath))
+            Dim assemblyPath = System.Reflection.Assembly.GetExecutingAssembly().Location
+            Dim destFile As String = String.Format("{0}\config.gpec", System.IO.Path.GetDirectoryName(assemblyPath))
 
 
             If path.ToUpper <> destFile.ToUpper Then
