@@ -60,10 +60,8 @@ Public Class GPECOLConnect
 
     Public Sub OnConnection(ByVal application As Object, ByVal connectMode As Extensibility.ext_ConnectMode, ByVal addInInst As Object, ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnConnection
         Dim asm As System.Reflection.Assembly
-        Dim asmName As System.Reflection.AssemblyName
         Dim asmVersion As Version
         Dim asmbuildDate As DateTime
-        Dim sep = "----------------------------------------------------------" & vbCrLf
 
         Log("GPECOLConnect", "OnConnection", "----------------------------------------------------------")
 
@@ -84,10 +82,7 @@ Public Class GPECOLConnect
                 Log("GPECOLConnect", "OnConnection", "This addin assembly has been found get it's startup path and store it in AppPath.")
                 AppPath = New Uri(asm.CodeBase).LocalPath
                 AppPath = AppPath.Substring(0, AppPath.ToUpper.IndexOf("GPECOLADDIN.DLL"))
-                asmName = asm.GetName
-                With asmName
-                    asmVersion = .Version
-                End With
+                asmVersion = asm.GetName.Version
                 asmbuildDate = RetrieveLinkerTimestamp(asm.Location)
                 ' Until LoadIniVariables has completed, Log only buffers lines, so this one is
                 ' written later or discarded.
@@ -108,7 +103,6 @@ Public Class GPECOLConnect
         Dim mail As Outlook.MailItem
         Dim now As Date
         Dim delta As Integer
-        Dim pictureHost As MyHost
         Dim pic As stdole.IPictureDisp
         Dim image As System.Drawing.Bitmap
         Dim ver As String

@@ -36,7 +36,6 @@ Public Class XMLUtil
     End Sub
 
     Private Shared Function IsXmlValid(ByVal xmlpath As String) As Boolean
-        Dim myreturnvalue As Boolean = False
         Dim r As New XmlTextReader(xmlpath)
         ' The DTD that the DOCTYPE names is read only through a resolver that is set.
         r.XmlResolver = New XmlUrlResolver()
@@ -222,7 +221,7 @@ Public Class XMLUtil
             Try
                 Dim eXML_file As StreamWriter = File.CreateText(path)
                 eXML_file.WriteLine("<?xml version=""1.0"" encoding=""UTF-8""?>")
-                eXML_file.WriteLine("<!DOCTYPE gpec SYSTEM ""http://www.configvendor.example/download/gpec/config_gpec.dtd"">")
+                eXML_file.WriteLine("<!DOCTYPE gpec SYSTEM """ & DTD_ADDRESS & """>")
                 eXML_file.WriteLine("<gpec>")
                 eXML_file.WriteLine("  <controlcode>" & controlCode & "</controlcode>")
                 eXML_file.WriteLine("  <date>" & mydatatoday & "</date>")
